@@ -6,7 +6,7 @@ Imports System.Threading
 ''' The connection to the simulation: one TCP connection for commands and one for events, each
 ''' carrying lines of text ended by CR LF, with fields separated by ";".
 ''' </summary>
-Public Module Clients
+Module Clients
     Public Delegate Sub MBSEDelegate(ByVal EText As String)
     Public EventDelegat As MBSEDelegate
     Public CE_Error As Exception
