@@ -69,8 +69,8 @@ Public Class Form1
             End If
             ' The loop stops at the last step not past the target, so the final position can fall
             ' up to 0.2 short.
-            For i = zist To zsoll Step schritt
-                Command = "103;Container1;" & xist.ToString & ";" & yist.ToString & ";" & i.ToString
+            For iz = zist To zsoll Step schritt
+                Command = "103;Container1;" & xist.ToString & ";" & yist.ToString & ";" & iz.ToString
                 ' ToString follows the current culture, so a comma decimal separator becomes ".".
                 Command = Command.Replace(",", ".")
                 Clients.Send_Command(Command)
@@ -82,8 +82,8 @@ Public Class Form1
             If ysoll - yist < 0 Then
                 schritt = -schritt
             End If
-            For iyy = yist To ysoll Step schritt
-                Command = "103;Container1;" & xist.ToString & ";" & iyy.ToString & ";" & zsoll.ToString
+            For iy = yist To ysoll Step schritt
+                Command = "103;Container1;" & xist.ToString & ";" & iy.ToString & ";" & zsoll.ToString
                 Command = Command.Replace(",", ".")
                 Clients.Send_Command(Command)
                 Thread.Sleep(15)
@@ -145,8 +145,8 @@ Public Class Form1
             If ysoll - yist < 0 Then
                 schritt = -schritt
             End If
-            For iyy = yist To ysoll Step schritt
-                Command = "103;Container1;" & xsoll.ToString & ";" & iyy.ToString & ";" & zsoll.ToString
+            For iy = yist To ysoll Step schritt
+                Command = "103;Container1;" & xsoll.ToString & ";" & iy.ToString & ";" & zsoll.ToString
                 Command = Command.Replace(",", ".")
                 Clients.Send_Command(Command)
                 Thread.Sleep(15)
@@ -159,8 +159,8 @@ Public Class Form1
             If zsoll - zist < 0 Then
                 schritt = -schritt
             End If
-            For i = zist To zsoll Step schritt
-                Command = "103;Container1;" & xsoll.ToString & ";" & ysoll.ToString & ";" & i.ToString
+            For iz = zist To zsoll Step schritt
+                Command = "103;Container1;" & xsoll.ToString & ";" & ysoll.ToString & ";" & iz.ToString
                 Command = Command.Replace(",", ".")
                 Clients.Send_Command(Command)
                 Thread.Sleep(15)
